@@ -153,10 +153,9 @@ Public Class ReadFromiOS
                         worker.ReportProgress(0, curState)
                     End If
 
-                    ' This skips the progress report and the cancellation check below.
-                    ' Cancellation is therefore only seen on iterations that received data or
-                    ' tried to connect.
-                    Continue Do
+                    ' This skips the progress report below, unless a cancellation is pending, so
+                    ' that a silent phone does not keep the worker from stopping.
+                    If Not worker.CancellationPending Then Continue Do
                 End If
 
                 ' 16 + 36 = 52 bytes.
@@ -268,10 +267,13 @@ Public Class ReadFromiOS
         Dim mmf As MemoryMappedFile
 
         Dim mmfs As New MemoryMappedFileSecurity()
-        ' The current user gets full control and everyone else gets read-only access. CreateOrOpen
-        ' reuses a map that already exists under this name.
-        mmfs.AddAccessRule(New AccessRule(Of MemoryMappedFileRights)(WindowsIdentity.GetCurrent().User, MemoryMappedFileRights.FullControl, AccessControlType.Allow))
-        mmfs.AddAccessRule(New AccessRule(Of MemoryMappedFileRights)(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing), MemoryMappedFileRights.Read, AccessControlType.Allow))
+        ' On Windows the current user gets full control and everyone else gets read-only access;
+        ' Mono has no current user's SID and ignores the rules. CreateOrOpen reuses a map that
+        ' already exists under this name.
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then
+            mmfs.AddAccessRule(New AccessRule(Of MemoryMappedFileRights)(WindowsIdentity.GetCurrent().User, MemoryMappedFileRights.FullControl, AccessControlType.Allow))
+            mmfs.AddAccessRule(New AccessRule(Of MemoryMappedFileRights)(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing), MemoryMappedFileRights.Read, AccessControlType.Allow))
+        End If
         mmf = MemoryMappedFile.CreateOrOpen(name, size, MemoryMappedFileAccess.ReadWrite, MemoryMappedFileOptions.None, mmfs, HandleInheritability.Inheritable)
 
 
