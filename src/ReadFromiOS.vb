@@ -84,7 +84,16 @@ Public Class ReadFromiOS
         Dim blStarted As Boolean = False
         Dim [lib] = LibiMobileDevice.Instance.iDevice
         Dim phone As iDeviceHandle
-        [lib].idevice_new(phone, udid).ThrowOnError()
+        Try
+            [lib].idevice_new(phone, udid).ThrowOnError()
+        Catch
+            ' The run ends here, so the maps made above are released with it.
+            mmva.Dispose()
+            mmvaState.Dispose()
+            mmf.Dispose()
+            mmfState.Dispose()
+            Throw
+        End Try
 
 
         curState.strStateText = "Connecting to port: " & portnumber
@@ -141,21 +150,37 @@ Public Class ReadFromiOS
                 bytes_read = 0
                 ' Reads at most 500 bytes and waits up to 500 ms. The buffer holds 501 bytes, so a
                 ' full read fits.
-                [lib].idevice_connection_receive_timeout(connection, byteArrStream, 500, bytes_read, 500)
+                ret = [lib].idevice_connection_receive_timeout(connection, byteArrStream, 500, bytes_read, 500)
+                ' Any error but a timeout means that the phone closed the connection: as with
+                ' command 900, the pose state drops to 0 and it re-connects.
+                If ret <> iDeviceError.Success And ret <> iDeviceError.Timeout Then
+                    blStarted = False
+                    receiveFailures = 0
+                    curState.facepose.state = 0
+                    mmva.Write(0, curState.facepose)
+                End If
                 If bytes_read <= 0 Then
                     receiveFailures += 1
-                    ' After more than 10 empty reads the pose state drops to 0, but the connection
-                    ' is kept and reading continues.
+                    ' After more than 10 empty reads in a row the pose state drops to 0 in the
+                    ' report and in the maps, but the connection is kept and reading continues.
                     If receiveFailures > 10 Then
 
                         curState.facepose.state = 0
                         curState.strStateText = "Connection lost (no data)"
+                        mmva.Write(0, curState.facepose)
+                        chValues = curState.strStateText.ToCharArray
+                        mmvaState.Write(0, curState.strStateText.Length)
+                        For i = 0 To curState.strStateText.Length - 1
+                            mmvaState.Write(i + 4, chValues(i))
+                        Next
                         worker.ReportProgress(0, curState)
                     End If
 
                     ' This skips the progress report below, unless a cancellation is pending, so
                     ' that a silent phone does not keep the worker from stopping.
                     If Not worker.CancellationPending Then Continue Do
+                Else
+                    receiveFailures = 0
                 End If
 
                 ' 16 + 36 = 52 bytes.
@@ -163,14 +188,13 @@ Public Class ReadFromiOS
                 If bytes_read > fullheaderLength Then
                 End If
                 ' With fewer than 16 bytes, the header and pose from the previous message are kept
-                ' and published again.
+                ' and published again; with fewer than 52, the pose is.
                 If bytes_read < 16 Then
                 Else
                     'this is the peertalk header - part of data and receiving from iOS to Windows
                     curState.ptHeader = GetHeaderFromBff(byteArrStream)
-                    If (curState.ptHeader.type = 100) And (curState.ptHeader.payloadSize >= 32) Then
-                        ' Copies 36 bytes from offset 16 whatever payloadSize says, so buffer
-                        ' bytes 16 to 51 are used.
+                    If (curState.ptHeader.type = 100) And (curState.ptHeader.payloadSize >= 36) And (bytes_read >= fullheaderLength) Then
+                        ' Copies 36 bytes from offset 16, buffer bytes 16 to 51.
                         curState.facepose = GetHeadPoseFromBff(byteArrStream)
 
                         curState.strStateText = "Receiving data from FacePoseApp (state = " & curState.facepose.state & ")"

@@ -28,6 +28,16 @@ Friend Module Helpers
         Environment.SetEnvironmentVariable("USBMUXD_SOCKET_ADDRESS", "127.0.0.1:" & port)
     End Sub
 
+    ''' <summary>Starts the phone stand-in as a process of its own, which a test can end, and points libusbmuxd at it.</summary>
+    Friend Function StartPhoneProcess(frames As String) As Process
+        Dim port = FreePort()
+        Dim frameFile = Path.GetTempFileName()
+        File.WriteAllText(frameFile, frames)
+        StartPhoneProcess = Process.Start("mono", String.Join(" ", GetType(Global.Phone.Program).Assembly.Location, port, "phone-1", PhonePort, frameFile))
+        Thread.Sleep(2000)
+        Environment.SetEnvironmentVariable("USBMUXD_SOCKET_ADDRESS", "127.0.0.1:" & port)
+    End Function
+
     ''' <summary>Pumps window messages until the condition holds or 20 seconds pass.</summary>
     Friend Function WaitFor(condition As Func(Of Boolean)) As Boolean
         Dim deadline = DateTime.Now.AddSeconds(20)

@@ -11,19 +11,25 @@ Public Class ReadDataTests
         Assert.True(WaitFor(Function() run.Texts.Contains(Receiving)))
         Assert.Contains(run.Poses, Function(p) p.frame_number = 7 AndAlso p.headpose_yaw = 3.5F)
 
-        Dim pose As ReadFromiOS.HeadPoseStruct
+        Assert.Equal(7UI, MappedPose().frame_number)
+        Assert.Equal(6.5F, MappedPose().headpose_z)
+        Assert.Equal(Receiving, MappedText())
+        Assert.True(run.Cancel().Cancelled)
+    End Sub
+
+    Private Shared Function MappedPose() As ReadFromiOS.HeadPoseStruct
         Using map = MemoryMappedFile.OpenExisting("iOSUSBMap"), view = map.CreateViewAccessor()
-            view.Read(0, pose)
+            view.Read(0, MappedPose)
         End Using
-        Assert.Equal(7UI, pose.frame_number)
-        Assert.Equal(6.5F, pose.headpose_z)
+    End Function
+
+    Private Shared Function MappedText() As String
         Using map = MemoryMappedFile.OpenExisting("iOSUSBStateMap"), view = map.CreateViewAccessor()
             Dim text(view.ReadInt32(0) - 1) As Byte
             view.ReadArray(4, text, 0, text.Length)
-            Assert.Equal(Receiving, Encoding.ASCII.GetString(text))
+            Return Encoding.ASCII.GetString(text)
         End Using
-        Assert.True(run.Cancel().Cancelled)
-    End Sub
+    End Function
 
     <Fact>
     Public Sub Command900EndsTheSessionAndReconnects()
@@ -31,6 +37,15 @@ Public Class ReadDataTests
         Dim run As New ReaderRun(Nothing, PhonePort)
         ' After the session ends with state 0, the next connection starts again from frame 1.
         Assert.True(WaitFor(Function() run.Poses.SkipWhile(Function(p) Not (p.command = 900 AndAlso p.state = 0)).Any(Function(p) p.frame_number = 1)))
+        Assert.True(run.Cancel().Cancelled)
+
+        ' A phone that closes the connection: state 0, then the next phone's frames.
+        Dim phone = StartPhoneProcess("1 0 3 0 0 0 0 0 0")
+        run = New ReaderRun(Nothing, PhonePort)
+        Assert.True(WaitFor(Function() run.Poses.Any(Function(p) p.frame_number = 3)))
+        phone.Kill()
+        StartPhone("1 0 4 0 0 0 0 0 0")
+        Assert.True(WaitFor(Function() run.Poses.SkipWhile(Function(p) p.state <> 0).Any(Function(p) p.frame_number = 4)))
         Assert.True(run.Cancel().Cancelled)
     End Sub
 
@@ -40,6 +55,8 @@ Public Class ReadDataTests
         Dim run As New ReaderRun(Nothing, PhonePort)
         Assert.True(WaitFor(Function() run.Texts.Contains("Connection lost (no data)")))
         Assert.Equal(0UI, run.Poses.Last().state)
+        Assert.Equal(0UI, MappedPose().state)
+        Assert.Equal("Connection lost (no data)", MappedText())
         Assert.True(run.Cancel().Cancelled)
     End Sub
 
