@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.ComponentModel
-Imports System.Security.Permissions
 Imports System.Security.AccessControl
 Imports System.Security.Principal
 Imports System.Runtime.InteropServices
@@ -132,7 +131,7 @@ Public Class ReadFromiOS
 
                 'Connect or Reconnect
                 ret = [lib].idevice_connect(phone, portnumber, connection)
-                If ret = 0 Then
+                If ret = iDeviceError.Success Then
                     blStarted = True
                 End If
 
@@ -184,13 +183,10 @@ Public Class ReadFromiOS
                 End If
 
                 ' 16 + 36 = 52 bytes.
-                Dim fullheaderLength As Integer = System.Runtime.InteropServices.Marshal.SizeOf(curState.ptHeader) + System.Runtime.InteropServices.Marshal.SizeOf(curState.facepose)
-                If bytes_read > fullheaderLength Then
-                End If
+                Dim fullheaderLength As Integer = Marshal.SizeOf(curState.ptHeader) + Marshal.SizeOf(curState.facepose)
                 ' With fewer than 16 bytes, the header and pose from the previous message are kept
                 ' and published again; with fewer than 52, the pose is.
-                If bytes_read < 16 Then
-                Else
+                If bytes_read >= 16 Then
                     'this is the peertalk header - part of data and receiving from iOS to Windows
                     curState.ptHeader = GetHeaderFromBff(byteArrStream)
                     If (curState.ptHeader.type = 100) And (curState.ptHeader.payloadSize >= 36) And (bytes_read >= fullheaderLength) Then
