@@ -103,11 +103,9 @@ Public Class ReadFromiOS
         Dim ret As iDeviceError
         Dim bytes_read As UInt32 = 0
         Dim byteArrStream(0 To 500) As Byte
-        Dim receiveFailures As UInt32
+        Dim receiveFailures As UInt32 = 0
 
         Dim chValues() As Char
-
-        receiveFailures = 0
 
         Do
 
@@ -250,10 +248,7 @@ Public Class ReadFromiOS
 
         Dim offset As Integer = 0
 
-        Dim structtype As Type = header.GetType()
-        Dim fields As System.Reflection.FieldInfo() = structtype.GetFields
-
-        For Each field As System.Reflection.FieldInfo In fields
+        For Each field As System.Reflection.FieldInfo In GetType(PeerTalkHeader).GetFields
             Array.Reverse(bff, offset, Marshal.SizeOf(field.FieldType))
             offset += Marshal.SizeOf(field.FieldType)
         Next
@@ -268,12 +263,11 @@ Public Class ReadFromiOS
     End Function
 
     Private Function GetHeadPoseFromBff(bff() As Byte) As HeadPoseStruct
-        Dim peerhead As New PeerTalkHeader
         Dim head As New HeadPoseStruct
         Dim payloadPtr As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(head))
 
 
-        Marshal.Copy(bff, Marshal.SizeOf(peerhead), payloadPtr, Marshal.SizeOf(head))
+        Marshal.Copy(bff, Marshal.SizeOf(GetType(PeerTalkHeader)), payloadPtr, Marshal.SizeOf(head))
 
         head = Marshal.PtrToStructure(payloadPtr, GetType(HeadPoseStruct))
         Marshal.FreeHGlobal(payloadPtr)
@@ -284,8 +278,6 @@ Public Class ReadFromiOS
 
     Private Function createMapping(ByVal name As String, ByVal size As Integer) As MemoryMappedFile
 
-        Dim mmf As MemoryMappedFile
-
         Dim mmfs As New MemoryMappedFileSecurity()
         ' On Windows the current user gets full control and everyone else gets read-only access;
         ' Mono has no current user's SID and ignores the rules. CreateOrOpen reuses a map that
@@ -294,10 +286,7 @@ Public Class ReadFromiOS
             mmfs.AddAccessRule(New AccessRule(Of MemoryMappedFileRights)(WindowsIdentity.GetCurrent().User, MemoryMappedFileRights.FullControl, AccessControlType.Allow))
             mmfs.AddAccessRule(New AccessRule(Of MemoryMappedFileRights)(New SecurityIdentifier(WellKnownSidType.WorldSid, Nothing), MemoryMappedFileRights.Read, AccessControlType.Allow))
         End If
-        mmf = MemoryMappedFile.CreateOrOpen(name, size, MemoryMappedFileAccess.ReadWrite, MemoryMappedFileOptions.None, mmfs, HandleInheritability.Inheritable)
-
-
-        Return mmf
+        Return MemoryMappedFile.CreateOrOpen(name, size, MemoryMappedFileAccess.ReadWrite, MemoryMappedFileOptions.None, mmfs, HandleInheritability.Inheritable)
 
     End Function
 

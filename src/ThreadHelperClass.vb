@@ -1,5 +1,4 @@
 Imports System.Windows.Forms
-Imports System.Threading
 
 ''' <summary>
 ''' Routes control updates from worker threads onto the thread that owns the form.
